@@ -143,7 +143,7 @@ Public Class RecalcPlugin
             Using writer As New StreamWriter(logPATH)
                 built = False
                 For Each line As String In linesOldLog
-                    If line.StartsWith(functionID) Then
+                    If line.StartsWith(functionID + "-#BREAK#-") Then
                         built = True
                     End If
                     If line.StartsWith(functionID + "-#BREAK#-") Then
@@ -255,7 +255,7 @@ Public Class RecalcPlugin
             Next item
 
             'add data if existing (means matrix)
-            If linesIndex > 2 Then
+            If mat Then
                 OUT_terms.AddRange(SMath.Manager.Converter.ToTerms(SMathFORMAT_YMAX.ToString))
                 OUT_terms.AddRange(SMath.Manager.Converter.ToTerms(SMathFORMAT_XMAX.ToString))
                 OUT_terms.Add(New SMath.Manager.Term(SMath.Manager.Functions.Mat, SMath.Manager.TermType.Function, 2 + SMathFORMAT_XMAX * SMathFORMAT_YMAX))
@@ -424,7 +424,7 @@ Public Class RecalcPlugin
             Next item
 
             'add data if existing (means matrix)
-            If linesIndex > 2 Then
+            If mat Then
                 OUT_terms.AddRange(SMath.Manager.Converter.ToTerms(SMathFORMAT_YMAX.ToString))
                 OUT_terms.AddRange(SMath.Manager.Converter.ToTerms(SMathFORMAT_XMAX.ToString))
                 OUT_terms.Add(New SMath.Manager.Term(SMath.Manager.Functions.Mat, SMath.Manager.TermType.Function, 2 + SMathFORMAT_XMAX * SMathFORMAT_YMAX))
