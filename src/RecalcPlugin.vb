@@ -175,7 +175,7 @@ Public Class RecalcPlugin
             Else
                 mat = False
             End If
-            input = Split(functionOUTPUTtemp, ",")
+            input = If(mat, Split(functionOUTPUTtemp, ","), {functionOUTPUTtemp})
             ''get data from ifile
             If mat = True Then
 
@@ -190,7 +190,7 @@ Public Class RecalcPlugin
                         Dim x As Integer = CInt(linesIndex - Fix(linesIndex / xmax) * xmax)
                         Dim y As Integer = CInt(Fix(linesIndex / xmax))
                         Dim number As Double
-                        If Double.TryParse(input(linesIndex), number) Then
+                        If Double.TryParse(input(linesIndex), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, number) Then
                             dataVect(y, x) = number
                         Else
                             dataVect(y, x) = input(linesIndex)
@@ -203,7 +203,7 @@ Public Class RecalcPlugin
                 'create single value
                 Dim dataVect(0, 0) As Object
                 Dim number As Double
-                If Double.TryParse(input(0), number) Then
+                If Double.TryParse(input(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, number) Then
                     dataVect(0, 0) = number
                 Else
                     dataVect(0, 0) = input(0)
@@ -344,7 +344,7 @@ Public Class RecalcPlugin
             Else
                 mat = False
             End If
-            input = Split(tempLine, ",")
+            input = If(mat, Split(tempLine, ","), {tempLine})
             ''get data from ifile
             If mat = True Then
 
@@ -359,7 +359,7 @@ Public Class RecalcPlugin
                         Dim x As Integer = CInt(linesIndex - Fix(linesIndex / xmax) * xmax)
                         Dim y As Integer = CInt(Fix(linesIndex / xmax))
                         Dim number As Double
-                        If Double.TryParse(input(linesIndex), number) Then
+                        If Double.TryParse(input(linesIndex), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, number) Then
                             dataVect(y, x) = number
                         Else
                             dataVect(y, x) = input(linesIndex)
@@ -372,7 +372,7 @@ Public Class RecalcPlugin
                 'create single value
                 Dim dataVect(0, 0) As Object
                 Dim number As Double
-                If Double.TryParse(input(0), number) Then
+                If Double.TryParse(input(0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, number) Then
                     dataVect(0, 0) = number
                 Else
                     dataVect(0, 0) = input(0)

@@ -61,6 +61,7 @@ Public Class RecalcPluginTests
     Public Sub LogInReturnsItsOutputAndKeepsOneLineAnID()
         Assert.Equal("2.5", Evaluate(workbook, "log_IN", "12", """input""", "2.5"))
         Assert.Equal("mat(1,2,2,1)", Evaluate(workbook, "log_IN", "12", """input""", "mat(1,2,2,1)"))
+        Assert.Equal("""done, 3 steps""", Evaluate(workbook, "log_IN", "1", """input""", """done, 3 steps"""))
         Assert.Equal("mat(5,1,1)", Evaluate(workbook, "log_IN", "1", """input""", "mat(5,1,1)"))
         Dim lines As String() = File.ReadAllLines(workbook + ".txt")
         Assert.Equal(2, lines.Length)
@@ -74,6 +75,22 @@ Public Class RecalcPluginTests
         Assert.Equal("mat(1,2,2,1)", Evaluate(workbook, "log_OUT", """run""", "mat(1,2,3,4,2,2)"))
         Assert.Equal("""recalculate""", Evaluate(workbook, "log_OUT", """run""", "mat(1,2,3,5,2,2)"))
         Assert.Equal("""recalculate""", Evaluate(workbook, "log_OUT", """other run""", "mat(1,2,3,4,2,2)"))
+        Evaluate(workbook, "log_IN", """text""", "1", """done, 3 steps""")
+        Assert.Equal("""done, 3 steps""", Evaluate(workbook, "log_OUT", """text""", "1"))
+    End Sub
+
+    <Fact>
+    Public Sub LogReadsNumbersInTheHostsFormatWhateverTheSystemsCulture()
+        Dim culture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("mat(2.5,1,1)", Evaluate(workbook, "log_IN", """run""", "1", "mat(2.5,1,1)"))
+            Assert.Equal("mat(2.5,1,1)", Evaluate(workbook, "log_OUT", """run""", "1"))
+            Assert.Equal("2.5", Evaluate(workbook, "log_IN", """run""", "1", "2.5"))
+            Assert.Equal("2.5", Evaluate(workbook, "log_OUT", """run""", "1"))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
     End Sub
 
 End Class
