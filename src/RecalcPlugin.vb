@@ -6,7 +6,7 @@ Public Class RecalcPlugin
     Implements SMath.Math.IPluginLowLevelEvaluation
 
     Dim termInfos() As SMath.Manager.TermInfo
-    Dim asseblyInfos() As SMath.Manager.AssemblyInfo
+    Dim assemblyInfos() As SMath.Manager.AssemblyInfo
     Private disposedValue As Boolean
 
 #Region "Skeleton"
@@ -14,7 +14,7 @@ Public Class RecalcPlugin
     Public ReadOnly Property Dependences() As SMath.Manager.AssemblyInfo() Implements SMath.Manager.IPluginHandleEvaluation.Dependences
 
         Get
-            Return asseblyInfos
+            Return assemblyInfos
         End Get
 
     End Property
@@ -29,7 +29,7 @@ Public Class RecalcPlugin
             New SMath.Manager.TermInfo("log_OUT", SMath.Manager.TermType.Function, "log_OUT(function ID, function input)", SMath.Manager.FunctionSections.Unknown, True)
         }
 
-        Me.asseblyInfos = New SMath.Manager.AssemblyInfo() {
+        Me.assemblyInfos = New SMath.Manager.AssemblyInfo() {
             New SMath.Manager.AssemblyInfo("Smath Studio", New Version(0, 88), New Guid("a37cba83-b69c-4c71-9992-55ff666763bd"))
         }
 
