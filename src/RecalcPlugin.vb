@@ -74,12 +74,10 @@ Public Class RecalcPlugin
 
     Private Function txt_OUT(ByVal fileName As String) As String
 
-        Dim value As String = Nothing
         Dim temp As String
 
         Try
-            value = IO.File.ReadAllText(fileName)
-            temp = value
+            temp = IO.File.ReadAllText(fileName)
         Catch ex As Exception
             temp = """reading from " + fileName + " failed"""
         End Try
@@ -93,8 +91,7 @@ Public Class RecalcPlugin
         Dim temp As String
 
         Try
-            Dim hash As String = CStr(input.GetHashCode)
-            temp = hash
+            temp = CStr(input.GetHashCode)
         Catch ex As Exception
             temp = """input hash failed"""
         End Try
@@ -104,8 +101,6 @@ Public Class RecalcPlugin
     End Function
 
     Private Function log_IN(ByVal logPATH As String, ByVal functionID As String, ByVal functionINPUT As String, ByVal functionOUTPUTtemp As String) As List(Of SMath.Manager.Term)
-
-        Dim createNew As List(Of SMath.Manager.Term)
 
         Dim log As String = functionID + "-#BREAK#-" + CStr(functionINPUT.GetHashCode) + "-#BREAK#-" + functionOUTPUTtemp
         Dim foundLine As String = Nothing
@@ -262,13 +257,11 @@ Public Class RecalcPlugin
             End If
 
             'set return parameters
-            createNew = OUT_terms
+            Return OUT_terms
 
         Catch ex As Exception
             Throw New Exception("check input")
         End Try
-
-        Return createNew
 
     End Function
 
@@ -276,7 +269,6 @@ Public Class RecalcPlugin
 
         Dim foundLine As String = Nothing
         Dim tempLine As String
-        Dim createNew As List(Of SMath.Manager.Term)
         Dim linesOldLog As New List(Of String)
         Dim linesIndex As Integer = 0
 
@@ -431,13 +423,11 @@ Public Class RecalcPlugin
             End If
 
             'set return parameters
-            createNew = OUT_terms
+            Return OUT_terms
 
         Catch ex As Exception
             Throw New Exception("check input")
         End Try
-
-        Return createNew
 
     End Function
 
@@ -563,7 +553,7 @@ Public Class RecalcPlugin
                 Throw New Exception("Save SMath workbook first to create a log file")
             End Try
 
-            Dim multiTerms As New List(Of SMath.Manager.Term)
+            Dim multiTerms As List(Of SMath.Manager.Term)
 
             'write entry is not existing or rewrite based on input hash not matching
             multiTerms = log_IN(LOG_PATH, functionID, functionINPUT, functionOUTPUT)
@@ -591,7 +581,7 @@ Public Class RecalcPlugin
                 Throw New Exception("Save SMath workbook first to create a log file")
             End Try
 
-            Dim multiTerms As New List(Of SMath.Manager.Term)
+            Dim multiTerms As List(Of SMath.Manager.Term)
 
             'get data from log
             multiTerms = log_OUT(LOG_PATH, functionID, functionINPUT)
