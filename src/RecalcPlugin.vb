@@ -165,7 +165,7 @@ Public Class RecalcPlugin
             'get data from string
             If functionOUTPUTtemp.StartsWith("mat(") And functionOUTPUTtemp.EndsWith(")") Then
                 mat = True
-                functionOUTPUTtemp = functionOUTPUTtemp.TrimEnd(Chr(34), ")"c, "("c)
+                functionOUTPUTtemp = functionOUTPUTtemp.TrimEnd(ControlChars.Quote, ")"c, "("c)
                 functionOUTPUTtemp = functionOUTPUTtemp.Remove(0, 4)
             Else
                 mat = False
@@ -303,14 +303,14 @@ Public Class RecalcPlugin
                     If line.StartsWith(functionID + "-#BREAK#-" + CStr(functionINPUT.GetHashCode) + "-#BREAK#-") Then
                         foundLine = line
                     Else
-                        foundLine = Chr(34) + "recalculate" + Chr(34)
+                        foundLine = ControlChars.Quote + "recalculate" + ControlChars.Quote
                     End If
                 End If
             Next
 
             'input is new or changed
             If found = False Then
-                foundLine = Chr(34) + "recalculate" + Chr(34)
+                foundLine = ControlChars.Quote + "recalculate" + ControlChars.Quote
             End If
 
             'remove function ID and hash to return
@@ -331,7 +331,7 @@ Public Class RecalcPlugin
             'get data from string
             If tempLine.StartsWith("mat(") And tempLine.EndsWith(")") Then
                 mat = True
-                tempLine = tempLine.TrimEnd(Chr(34), ")"c, "("c)
+                tempLine = tempLine.TrimEnd(ControlChars.Quote, ")"c, "("c)
                 tempLine = tempLine.Remove(0, 4)
             Else
                 mat = False
@@ -442,7 +442,7 @@ Public Class RecalcPlugin
             Dim filePath As String
             args(0) = SMath.Math.Decision.Preprocessing(args(0), store)
             filePath = SMath.Manager.Converter.ToStringStandard(args(0))
-            filePath = filePath.Replace(Chr(34), "")
+            filePath = filePath.Replace(ControlChars.Quote, "")
 
             If filePath.Contains(":\") Then
                 'if ok use user input
@@ -486,7 +486,7 @@ Public Class RecalcPlugin
             Dim filePath As String
             args(0) = SMath.Math.Decision.Preprocessing(args(0), store)
             filePath = SMath.Manager.Converter.ToStringStandard(args(0))
-            filePath = filePath.Replace(Chr(34), "")
+            filePath = filePath.Replace(ControlChars.Quote, "")
 
             If filePath.Contains(":\") Then
                 'if ok use user input
