@@ -113,8 +113,7 @@ Public Class RecalcPlugin
         End If
 
         'create if not existing
-        If IO.File.Exists(logPATH) Then
-        Else
+        If Not IO.File.Exists(logPATH) Then
             File.WriteAllText(logPATH, log)
         End If
 
@@ -278,8 +277,7 @@ Public Class RecalcPlugin
         End If
 
         'create if not existing
-        If IO.File.Exists(logPATH) Then
-        Else
+        If Not IO.File.Exists(logPATH) Then
             File.WriteAllText(logPATH, foundLine)
         End If
 
