@@ -216,21 +216,20 @@ Public Class RecalcPlugin
 
                 'correct string
                 If linesIndex < LENGTH Then
-                    Dim y As Integer = CInt(linesIndex - Fix(linesIndex / SMathFORMAT_XMAX) * SMathFORMAT_XMAX)
-                    Dim x As Integer = CInt(Fix(linesIndex / SMathFORMAT_XMAX))
-                    Dim check As Object = data(x, y)
+                    Dim x As Integer = CInt(linesIndex - Fix(linesIndex / SMathFORMAT_XMAX) * SMathFORMAT_XMAX)
+                    Dim y As Integer = CInt(Fix(linesIndex / SMathFORMAT_XMAX))
 
-                    If check = Nothing Then
+                    If data(y, x) = Nothing Then
                         output(linesIndex) = "0"
-                    ElseIf data(x, y).GetType Is GetType(Double) Then
-                        value = data(x, y).ToString
+                    ElseIf data(y, x).GetType Is GetType(Double) Then
+                        value = data(y, x).ToString
                         value = value.Replace("E-", "*10^-")
                         value = value.Replace("E+", "*10^")
                         value = SMath.Manager.Converter.CorrectExpressionString(value, SMath.Manager.GlobalParams.DecimalSymbolSystem, SMath.Manager.GlobalParams.DecimalSymbol, SMath.Manager.GlobalParams.ArgumentsSeparatorSystem, SMath.Manager.GlobalParams.ArgumentsSeparator)
                         output(linesIndex) = value
                     Else
 
-                        value = data(x, y).ToString
+                        value = data(y, x).ToString
                         If value = "" Then
                             value = "0"
                         End If
@@ -381,21 +380,20 @@ Public Class RecalcPlugin
 
                 'correct string
                 If linesIndex < LENGTH Then
-                    Dim y As Integer = CInt(linesIndex - Fix(linesIndex / SMathFORMAT_XMAX) * SMathFORMAT_XMAX)
-                    Dim x As Integer = CInt(Fix(linesIndex / SMathFORMAT_XMAX))
-                    Dim check As Object = data(x, y)
+                    Dim x As Integer = CInt(linesIndex - Fix(linesIndex / SMathFORMAT_XMAX) * SMathFORMAT_XMAX)
+                    Dim y As Integer = CInt(Fix(linesIndex / SMathFORMAT_XMAX))
 
-                    If check = Nothing Then
+                    If data(y, x) = Nothing Then
                         output(linesIndex) = "0"
-                    ElseIf data(x, y).GetType Is GetType(Double) Then
-                        value = data(x, y).ToString
+                    ElseIf data(y, x).GetType Is GetType(Double) Then
+                        value = data(y, x).ToString
                         value = value.Replace("E-", "*10^-")
                         value = value.Replace("E+", "*10^")
                         value = SMath.Manager.Converter.CorrectExpressionString(value, SMath.Manager.GlobalParams.DecimalSymbolSystem, SMath.Manager.GlobalParams.DecimalSymbol, SMath.Manager.GlobalParams.ArgumentsSeparatorSystem, SMath.Manager.GlobalParams.ArgumentsSeparator)
                         output(linesIndex) = value
                     Else
 
-                        value = data(x, y).ToString
+                        value = data(y, x).ToString
                         If value = "" Then
                             value = "0"
                         End If
