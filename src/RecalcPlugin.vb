@@ -139,8 +139,6 @@ Public Class RecalcPlugin
                 For Each line As String In linesOldLog
                     If line.StartsWith(functionID + "-#BREAK#-") Then
                         built = True
-                    End If
-                    If line.StartsWith(functionID + "-#BREAK#-") Then
                         writer.WriteLine(log)
                     Else
                         writer.WriteLine(line)
